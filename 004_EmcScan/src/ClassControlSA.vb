@@ -958,9 +958,9 @@ Public Class ClassControlSA
             Dim trlen As Integer
             Dim tri As Integer
             If LiveMode Then
+                ExecCommand(saDefine.GETTRACE)
                 trlen = traceData.Length
                 tri = trlen - 1
-                ExecCommand(saDefine.GETTRACE)
                 ReDim Trace(tri)
                 Array.Copy(traceData, Trace, traceData.Length)
             Else
