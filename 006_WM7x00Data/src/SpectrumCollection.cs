@@ -1,4 +1,3 @@
-using SACommon;
 using System;
 using System.Collections.Generic;
 using System.Linq;
