@@ -112,8 +112,7 @@ namespace Ivi.Visa.Interop
 
         private void Set(string header, string argument)
         {
-            Match m = Number.Match(argument);
-            if (!m.Success)
+            if (!Number.IsMatch(argument))
             {
                 settings[header] = argument;    // a word, kept as written
                 return;
