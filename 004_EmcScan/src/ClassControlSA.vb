@@ -915,7 +915,7 @@ Public Class ClassControlSA
             Else
                 ' The simulated marker lies anywhere between start and stop, 20 to 50 dB under the
                 ' reference.
-                FreqHz = CDbl(saParameter.FreqStart) + (CDbl(saParameter.FreqStop) - CDbl(saParameter.FreqStart)) * Rnd()   'Temp
+                FreqHz = (CDbl(saParameter.FreqStart) + (CDbl(saParameter.FreqStop) - CDbl(saParameter.FreqStart)) * Rnd()) * mega   'Temp
                 LevelDbm = CDbl(saParameter.ReferenceLevelDbm) - 20 - Rnd() * 30   'Temp
             End If
             '
@@ -1637,8 +1637,8 @@ Public Class ClassControlSA
             Else 'NOT LiveMode
                 ' Simulation copies the stored conditions instead of querying.
                 AttDb = CDbl(saParameter.AttDb)
-                RbwkHz = (CDbl(saParameter.Rbw) * 1000)
-                VbwkHz = (CDbl(saParameter.Vbw) * 1000)
+                RbwkHz = (CDbl(saParameter.Rbw))
+                VbwkHz = (CDbl(saParameter.Vbw))
                 SweepTms = CDbl(saParameter.SweepTimeS)
                 '
                 If saDefine.Points2 Is Nothing OrElse saDefine.Points2.Length = 0 Then

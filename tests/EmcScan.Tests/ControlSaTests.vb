@@ -200,11 +200,13 @@ Public Class ControlSaTests
     Public Sub SimulationNeedsNoInstrument()
         Dim sa As ClassControlSA = OpenSa(False)
         sa.SaCond.TracePoint = "101"
-        sa.SaCond.Rbw = "0.1"
+        sa.SaCond.Rbw = "100"
+        sa.SaCond.Vbw = "30"
         sa.Setup()
         Assert.False(sa.IsOpen)
         Assert.Equal(101, sa.TPoints)
         Assert.Equal(100, sa.RbwkHz)
+        Assert.Equal(30, sa.VbwkHz)
         sa.Sweep()
         Dim trace() As Double = Nothing
         sa.GetTrace(trace)
@@ -212,7 +214,7 @@ Public Class ControlSaTests
         Assert.True(trace.Max() < 0)
         Dim hz, dbm As Double
         sa.PeakSearch(hz, dbm)
-        Assert.InRange(hz, 100.0, 1000.0)
+        Assert.InRange(hz, CDbl(sa.SaCond.FreqStart) * 1000000.0, CDbl(sa.SaCond.FreqStop) * 1000000.0)
         sa.ReadLevel(500, dbm)
         Assert.InRange(dbm, -50.0, -20.0)
         sa.Close()
