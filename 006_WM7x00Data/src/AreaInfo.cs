@@ -312,10 +312,10 @@ namespace WM7x00Data
                 {
                     _y0 += dy;
                 }
-
-                _width = Math.Abs(_x1 - _x0);
-                _depth = Math.Abs(_y1 - _y0);
             }
+
+            _width = Math.Abs(_x1 - _x0);
+            _depth = Math.Abs(_y1 - _y0);
         }
 
         /// <summary>
@@ -369,10 +369,10 @@ namespace WM7x00Data
                 {
                     _y0 += dy;
                 }
-
-                _width = Math.Abs(_x1 - _x0);
-                _depth = Math.Abs(_y1 - _y0);
             }
+
+            _width = Math.Abs(_x1 - _x0);
+            _depth = Math.Abs(_y1 - _y0);
         }
 
         /// <summary>
@@ -426,10 +426,10 @@ namespace WM7x00Data
                 {
                     _y1 += dy;
                 }
-
-                _width = Math.Abs(_x1 - _x0);
-                _depth = Math.Abs(_y1 - _y0);
             }
+
+            _width = Math.Abs(_x1 - _x0);
+            _depth = Math.Abs(_y1 - _y0);
         }
 
         /// <summary>
@@ -483,10 +483,10 @@ namespace WM7x00Data
                 {
                     _y1 += dy;
                 }
-
-                _width = Math.Abs(_x1 - _x0);
-                _depth = Math.Abs(_y1 - _y0);
             }
+
+            _width = Math.Abs(_x1 - _x0);
+            _depth = Math.Abs(_y1 - _y0);
         }
         #endregion
     }

@@ -176,14 +176,14 @@ namespace WM7x00Data.Tests
                 area.Edit(c.edge, c.dx, c.dy, ref ps);
                 Assert.Equal((c.expected, c.after), (area.XYRectangle, ps));
             }
-            // Corners crossing over swap their sides.
+            // Corners crossing over swap their sides, and the size follows the corners.
             foreach (var c in new[] { (Position.OnPointTopLeft, 300, 300, Position.OnPointBottomRight), (Position.OnPointTopRight, -300, 0, Position.OnPointTopLeft),
                                       (Position.OnPointBottomLeft, 0, -300, Position.OnPointTopLeft), (Position.OnPointBottomRight, -300, -300, Position.OnPointTopLeft) })
             {
                 area.SetX0Y0X1Y1(100, 100, 300, 300);
                 ps = c.Item1;
                 area.Edit(c.Item1, c.Item2, c.Item3, ref ps);
-                Assert.Equal(c.Item4, ps);
+                Assert.Equal((c.Item4, Rectangle.FromLTRB(area.X0, area.Y0, area.X1, area.Y1)), (ps, area.XYRectangle));
             }
         }
 
