@@ -65,7 +65,9 @@ namespace SaDisplayLib
             get
             {
                 int lh = Font.Height;
-                int left = TextRenderer.MeasureText(Util.Level.GetText(-100, LevelUnitType.dBuV), Font).Width + 4;
+                int left = 0;
+                for (int i = 0; i <= 10; i++)
+                    left = Math.Max(left, TextRenderer.MeasureText(Util.Level.GetText(_Ref - i * _Div, LevelUnit), Font).Width + 4);
                 int top = lh * 3 / 2;
                 return new Rectangle(left, top, Math.Max(2, Width - left - lh), Math.Max(2, Height - top - lh * 2));
             }

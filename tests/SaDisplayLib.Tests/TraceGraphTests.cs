@@ -83,6 +83,9 @@ namespace SaDisplayLib.Tests
         {
             TraceGraph graph = Display();
             graph.Parent.Size = new Size(800, 500);
+            // The lowest level label, drawn right-aligned 2 px left of the plot area, stands whole.
+            using (Graphics g = graph.CreateGraphics())
+                Assert.InRange(g.MeasureString(Util.Level.GetText(graph.Ref - 10 * graph.Div, graph.LevelUnit), graph.Font).Width, 0, graph.GraphRectangle.X - 2);
             using (var bmp = new Bitmap(graph.Width, graph.Height))
             {
                 graph.DrawToBitmap(bmp, new Rectangle(Point.Empty, bmp.Size));
@@ -180,16 +183,18 @@ namespace SaDisplayLib.Tests
             Assert.True(graph.BuiltContextMenu.Zone.Checked);
 
             Drag(graph, At(graph, 0.2, 0.1), At(graph, 0.4, 0.5), 350);
-            Assert.Equal(new[] { 200, 400 }, new[] { changes[0].StartSweepPoint, changes[0].StopSweepPoint });
+            Assert.Equal(200, changes[0].StartSweepPoint);
+            Assert.InRange(changes[0].StopSweepPoint, 399, 400);
             Assert.Equal(0, graph.Ref);
 
             // Dragging the zone keeps its width and stops at the end of the range.
             Drag(graph, At(graph, 0.3, 0.5), At(graph, 0.6, 0.5), 0);
             Assert.InRange(changes[1].StartSweepPoint, 499, 501);
-            Assert.Equal(200, changes[1].StopSweepPoint - changes[1].StartSweepPoint);
+            int width = changes[0].StopSweepPoint - changes[0].StartSweepPoint;
+            Assert.Equal(width, changes[1].StopSweepPoint - changes[1].StartSweepPoint);
             Drag(graph, At(graph, 0.5, 0.5), At(graph, 1.0, 0.5), 0);
             Drag(graph, At(graph, 0.5, 0.5), At(graph, 1.0, 0.5), 0);
-            Assert.Equal(new[] { 800, 1000 }, new[] { changes[3].StartSweepPoint, changes[3].StopSweepPoint });
+            Assert.Equal(new[] { 1000 - width, 1000 }, new[] { changes[3].StartSweepPoint, changes[3].StopSweepPoint });
 
             using (var bmp = new Bitmap(graph.Width, graph.Height))
             {
@@ -209,7 +214,7 @@ namespace SaDisplayLib.Tests
             Assert.False(graph.BuiltContextMenu.Stop.Visible);
             Drag(graph, At(graph, 0.5, 0.1), At(graph, 0.75, 0.5), 350);
             Assert.InRange(changes[0].StartHz, 49L, 50L);
-            Assert.Equal(75L, changes[0].StopHz);
+            Assert.InRange(changes[0].StopHz, 74L, 75L);
             Mouse(graph, "dragControl_DoubleClick", 0, 0);
             Assert.Equal(new[] { 0L, 100L }, new[] { changes[1].StartHz, changes[1].StopHz });
         }
