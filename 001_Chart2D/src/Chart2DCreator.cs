@@ -143,7 +143,8 @@ namespace Chart2D
                     Color color = scale.GetColor(value.Value.ToDouble(null));
 
                     // 色の塗りつぶし
-                    gra.FillRectangle(new SolidBrush(color), x, y, blockwidth, blockheight);
+                    using (SolidBrush brush = new SolidBrush(color))
+                        gra.FillRectangle(brush, x, y, blockwidth, blockheight);
                 }
             }
 
@@ -340,7 +341,19 @@ namespace Chart2D
             int xn = values.GetLength(0);
             int yn = values.GetLength(1);
 
-            // An axis with a single sample divides by zero here.
+            // 最低(2,2)を要求する
+            if (2 > xn || 2 > yn)
+                throw new ArgumentOutOfRangeException("values");
+
+            // With more cells than pixels only every second sample is used, then every fourth, and
+            // so on, as in CreateContour2; xn and yn become the samples used.
+            int xskip = 1;
+            int yskip = 1;
+            while (width < (xn - 1) / xskip) xskip *= 2;
+            while (height < (yn - 1) / yskip) yskip *= 2;
+            xn = (xn - 1) / xskip + 1;
+            yn = (yn - 1) / yskip + 1;
+
             int xstep = width / (xn - 1);
             int ystep = height / (yn - 1);
 
@@ -356,7 +369,7 @@ namespace Chart2D
                 for (int column = 0; column < xn - 1; column++)
                 {
                     // 矩形の四隅の値
-                    T?[] valueArray = new T?[] { values[column, row], values[column + 1, row], values[column + 1, row + 1], values[column, row + 1] };
+                    T?[] valueArray = new T?[] { values[column * xskip, row * yskip], values[(column + 1) * xskip, row * yskip], values[(column + 1) * xskip, (row + 1) * yskip], values[column * xskip, (row + 1) * yskip] };
 
                     if (valueArray.Contains(null))
                         // 欠測のある矩形は処理しない
@@ -381,6 +394,8 @@ namespace Chart2D
                     // Fills the whole image, but the path gradient brush paints only inside its
                     // own path.
                     g.FillRectangle(pgb, 0, 0, typeImage.Width, typeImage.Height);
+                    pgb.Dispose();
+                    gp.Dispose();
                 }
             }
             g.Dispose();
@@ -491,6 +506,7 @@ namespace Chart2D
                 0, 0, src.Width, src.Height, GraphicsUnit.Pixel, ia);
 
             g.Dispose();
+            ia.Dispose();
 
             // 後処理
             src.Dispose();

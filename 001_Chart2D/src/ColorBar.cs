@@ -167,6 +167,7 @@ namespace Chart2D
 
             lgBrush.InterpolationColors = cBlend;
             g.FillRectangle(lgBrush, ClientRectangle);
+            lgBrush.Dispose();
         }
 
 

@@ -162,6 +162,7 @@ namespace Chart2D
                 sf.LineAlignment = StringAlignment.Center;// 垂直方向の中央に描画
                 // Far alignment at x = Width right-aligns each label with the text boxes.
                 e.Graphics.DrawString(text, Font, Brushes.Black, Width, barMarginTop + step * i, sf);
+                sf.Dispose();
             }
             if (DesignMode) ControlPaint.DrawBorder(e.Graphics, this.ClientRectangle, SystemColors.InactiveBorder, ButtonBorderStyle.Dashed);
         }

@@ -244,7 +244,7 @@ namespace Chart2D
 			if (Text.Contains("."))
 				--length;
 
-			return length <= MAX_DIGIT_LENGTH;
+			return length < MAX_DIGIT_LENGTH;
 		}
 	}
 }

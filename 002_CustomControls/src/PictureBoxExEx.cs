@@ -380,13 +380,13 @@ namespace CustomControls
                                 pby = this.UserYtoPbY(item.Location.Y + item.Size.Height);
                             }
                             Rectangle r = new Rectangle(pbx, pby, pbw, pbh);
-                            // The non-short-circuit | tests all four corners. A rectangle is drawn
-                            // only if some corner lies inside the client, so one that fully
-                            // encloses the client is skipped.
+                            // The non-short-circuit | tests all four corners, then the overlap, so
+                            // a rectangle that encloses or crosses the client is drawn too.
                             if (clientRect.Contains(r.Left, r.Top)
                                 | clientRect.Contains(r.Left, r.Bottom)
                                 | clientRect.Contains(r.Right, r.Top)
-                                | clientRect.Contains(r.Right, r.Bottom))
+                                | clientRect.Contains(r.Right, r.Bottom)
+                                | clientRect.IntersectsWith(r))
                             {
                                 g.DrawRectangle(area.Pen, r);
                                 g.FillRectangle(area.Brush, r);
@@ -672,7 +672,7 @@ namespace CustomControls
         public PenAlignment PenAlignment
         {
             get { return _penAlignment; }
-            set { _penAlignment = value; this.OnPropertyChanged(); }
+            set { _penAlignment = value; this.CreatePen(); this.OnPropertyChanged(); }
         }
 
         public Color Color
@@ -714,6 +714,7 @@ namespace CustomControls
 
             this.Pen = new Pen(_color, _width);
             this.Pen.DashStyle = _dashStyle;
+            this.Pen.Alignment = _penAlignment;
         }
     };
 

@@ -55,11 +55,12 @@ Public Class ClassControlSA
 
 #Region "Property"
     ''' <summary>
-    ''' The flag is set first, so running waits and sweep loops stop at their next check.
+    ''' The abort command is sent first, since ExecCommand skips every command once the flag is
+    ''' set; running waits and sweep loops then stop at their next check.
     ''' </summary>
     Public Sub AbortSA()
-        AbortSA_ = True
         ExecCommand(SaDef.TRIGABORT)
+        AbortSA_ = True
     End Sub
 
     Private _correctData As Double() = Nothing
@@ -378,15 +379,16 @@ Public Class ClassControlSA
     Public Sub Close()   'Return to local mode
         log.Write("CLOSE", Logging.Level.WithAllMsg)
         Try
-            ' Returns to continuous sweep and local control before the session closes. Any failure
-            ' skips Close_ and rethrows.
+            ' Returns to continuous sweep and local control before the session closes. A failure
+            ' is rethrown, and the session is closed all the same.
             ExecCommand(SaDef.SWPCONT)
             ExecCommand(SaDef.GOTOLOCAL)
-            Close_()
         Catch ex As Exception
             log.LogError("ClassControlSa.Close", ex)
             LastErr = "Close." & ex.Message
             Throw
+        Finally
+            Close_()
         End Try
     End Sub
 
@@ -1034,6 +1036,7 @@ Public Class ClassControlSA
         If StrAry.Length < (CInt(saParameter.TracePoint) - 1) Then 'Sweep TimeOut
             readString = "Error"
             ReDim traceData(-1)
+            Exit Sub
         End If
         ' The point count follows the reply, not TPoints.
         Dim rLen As Integer = StrAry.Length - 1
@@ -1068,6 +1071,7 @@ Public Class ClassControlSA
         If StrAry.Length < (CInt(saParameter.TracePoint) - 1) Then 'Sweep TimeOut
             readString = "Error"
             ReDim traceData(-1)
+            Exit Sub
         End If
         Dim rLen As Integer = StrAry.Length - 1
         Dim outV As Double = -100
@@ -1224,6 +1228,7 @@ Public Class ClassControlSA
             readString = "Error"
             ReDim traceData(-1)
             Debug.Print("Error-0")
+            Exit Sub
         End If
         Dim rLen As Integer = StrAry.Length - 1
         Dim outV As Double = -100

@@ -224,6 +224,8 @@ namespace SaDisplayLib
 
         protected override void OnGestureBegin(GestureEventArgs e)
         {
+            // A new pinch starts without the last one's distance.
+            oldDistance = 0;
             base.OnGestureBegin(e);
         }
 
@@ -464,11 +466,10 @@ namespace SaDisplayLib
             {
                 // ドラッグ開始点と現在位置の差を周波数に換算
                 long dX = GetFreq(currentPoint.X) - GetFreq(startPoint.X);
-                // Width of one sweep point in the full span. It is forced to 1 when the span has
-                // fewer units than points, as in zero span, to avoid dividing by zero.
-                long freqDiff = (Param.StopHz - Param.StartHz) / (Param.SweepPoints - 1);
-                if (freqDiff == 0) freqDiff = 1;
-                int dI = (int)(dX / freqDiff);
+                // The drag in sweep points: dX over the width of one point of the full range, a
+                // time in zero span. A range of zero moves nothing.
+                long range = toValue(Param.SweepPoints - 1) - toValue(0);
+                int dI = range == 0 ? 0 : (int)(dX * (Param.SweepPoints - 1) / range);
 
                 // Positive dI shifts the view to lower indices. The clamps below keep the window
                 // inside 0..SweepPoints-1 while keeping its width.
@@ -606,7 +607,8 @@ namespace SaDisplayLib
                 {
                     points.Add(new PointF(traceWidth, points[0].Y));
                 }
-                g.DrawLines(new Pen(TraceColor.Get(i)), points.ToArray());
+                using (Pen pen = new Pen(TraceColor.Get(i)))
+                    g.DrawLines(pen, points.ToArray());
                 DrawMarker(g, s, markerPoint, markerValue, i);
 
                 points.Clear();
@@ -649,7 +651,8 @@ namespace SaDisplayLib
                 // Zone shading is painted once, before the first trace, so all traces draw over
                 // it.
                 if (i == 0) DrawZone(g, s);
-                g.DrawLines(new Pen(TraceColor.Get(i)), points.ToArray());
+                using (Pen pen = new Pen(TraceColor.Get(i)))
+                    g.DrawLines(pen, points.ToArray());
                 DrawMarker(g, s, markerPoint, markerValue, i);
                 points.Clear();
             }
@@ -692,6 +695,9 @@ namespace SaDisplayLib
 
                 g.DrawString(text, bfont, b, drawX, xHeight - size.Height);
                 g.DrawString(text2, bfont, b, (drawX2), drawY);
+                b.Dispose();
+                gray.Dispose();
+                bfont.Dispose();
             }
         }
         protected override void DrawFreqAxis(Graphics g, Brush brush, float lh)
@@ -711,10 +717,11 @@ namespace SaDisplayLib
             if (dragRectangle != Rectangle.Empty)
             {
                 g.DrawRectangle(Pens.DeepSkyBlue, dragRectangle);
-                g.FillRectangle(new SolidBrush(Color.FromArgb(64, Color.DeepSkyBlue)), dragRectangle);
+                using (Brush fill = new SolidBrush(Color.FromArgb(64, Color.DeepSkyBlue)))
+                    g.FillRectangle(fill, dragRectangle);
                 Point p = dragStartPoint;
                 int r = 5;
-                g.FillEllipse(new SolidBrush(Color.DeepSkyBlue), p.X - r, p.Y - r, r * 2, r * 2);
+                g.FillEllipse(Brushes.DeepSkyBlue, p.X - r, p.Y - r, r * 2, r * 2);
             }
         }
         #endregion

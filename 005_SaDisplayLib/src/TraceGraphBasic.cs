@@ -116,8 +116,8 @@ namespace SaDisplayLib
             g.Clear(BackColor);
             using (Brush brush = new SolidBrush(ForeColor))
             using (Pen grid = new Pen(Color.DimGray))
+            using (StringFormat right = new StringFormat { Alignment = StringAlignment.Far, LineAlignment = StringAlignment.Center })
             {
-                StringFormat right = new StringFormat { Alignment = StringAlignment.Far, LineAlignment = StringAlignment.Center };
                 for (int i = 0; i <= 10; i++)
                 {
                     float x = rect.X + (rect.Width - 1) * i / 10f;
@@ -164,8 +164,10 @@ namespace SaDisplayLib
             Func<long, string> toText = value => zeroSpan ? Util.Time.GetText((int)value) : Util.Freq.GetText(value);
             float y = rect.Bottom + lh / 4;
             g.DrawString(toText(start), Font, brush, rect.X, y);
-            g.DrawString(Util.Pts.GetText(points), Font, brush, rect.X + rect.Width / 2f, y, new StringFormat { Alignment = StringAlignment.Center });
-            g.DrawString(toText(stop), Font, brush, rect.Right, y, new StringFormat { Alignment = StringAlignment.Far });
+            using (StringFormat center = new StringFormat { Alignment = StringAlignment.Center })
+                g.DrawString(Util.Pts.GetText(points), Font, brush, rect.X + rect.Width / 2f, y, center);
+            using (StringFormat far = new StringFormat { Alignment = StringAlignment.Far })
+                g.DrawString(toText(stop), Font, brush, rect.Right, y, far);
         }
 
         protected virtual void DrawTrace(Graphics g, Size s)

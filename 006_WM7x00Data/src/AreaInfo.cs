@@ -171,7 +171,7 @@ namespace WM7x00Data
             {
                 var tmp = _y0 + dy;
                 _y0 = _y1;
-                _y1 = tmp;
+                _y1 = Math.Min(tmp, _maxY);
                 _depth = Math.Abs(_y1 - _y0);
 
                 ps = Position.OnLineBottom;
@@ -197,7 +197,7 @@ namespace WM7x00Data
             {
                 var tmp = _y1 + dy;
                 _y1 = _y0;
-                _y0 = tmp;
+                _y0 = Math.Max(tmp, _minY);
                 _depth = Math.Abs(_y1 - _y0);
 
                 ps = Position.OnLineTop;
@@ -223,7 +223,7 @@ namespace WM7x00Data
             {
                 var tmp = _x0 + dx;
                 _x0 = _x1;
-                _x1 = tmp;
+                _x1 = Math.Min(tmp, _maxX);
                 _width = Math.Abs(_x1 - _x0);
 
                 ps = Position.OnLineRight;
@@ -249,7 +249,7 @@ namespace WM7x00Data
             {
                 var tmp = _x1 + dx;
                 _x1 = _x0;
-                _x0 = tmp;
+                _x0 = Math.Max(tmp, _minX);
                 _width = Math.Abs(_x1 - _x0);
 
                 ps = Position.OnLineLeft;
@@ -270,10 +270,10 @@ namespace WM7x00Data
             {
                 var tmpX = _x0 + dx;
                 _x0 = _x1;
-                _x1 = tmpX;
+                _x1 = Math.Min(tmpX, _maxX);
                 var tmpY = _y0 + dy;
                 _y0 = _y1;
-                _y1 = tmpY;
+                _y1 = Math.Min(tmpY, _maxY);
 
                 ps = Position.OnPointBottomRight;
             }
@@ -281,7 +281,7 @@ namespace WM7x00Data
             {
                 var tmpX = _x0 + dx;
                 _x0 = _x1;
-                _x1 = tmpX;
+                _x1 = Math.Min(tmpX, _maxX);
 
                 ps = Position.OnPointTopRight;
             }
@@ -289,7 +289,7 @@ namespace WM7x00Data
             {
                 var tmpY = _y0 + dy;
                 _y0 = _y1;
-                _y1 = tmpY;
+                _y1 = Math.Min(tmpY, _maxY);
 
                 ps = Position.OnPointBottomLeft;
             }
@@ -327,10 +327,10 @@ namespace WM7x00Data
             {
                 var tmpX = _x1 + dx;
                 _x1 = _x0;
-                _x0 = tmpX;
+                _x0 = Math.Max(tmpX, _minX);
                 var tmpY = _y0 + dy;
                 _y0 = _y1;
-                _y1 = tmpY;
+                _y1 = Math.Min(tmpY, _maxY);
 
                 ps = Position.OnPointBottomLeft;
             }
@@ -338,7 +338,7 @@ namespace WM7x00Data
             {
                 var tmpX = _x1 + dx;
                 _x1 = _x0;
-                _x0 = tmpX;
+                _x0 = Math.Max(tmpX, _minX);
 
                 ps = Position.OnPointTopLeft;
             }
@@ -346,7 +346,7 @@ namespace WM7x00Data
             {
                 var tmpY = _y0 + dy;
                 _y0 = _y1;
-                _y1 = tmpY;
+                _y1 = Math.Min(tmpY, _maxY);
 
                 ps = Position.OnPointBottomRight;
             }
@@ -384,10 +384,10 @@ namespace WM7x00Data
             {
                 var tmpX = _x0 + dx;
                 _x0 = _x1;
-                _x1 = tmpX;
+                _x1 = Math.Min(tmpX, _maxX);
                 var tmpY = _y1 + dy;
                 _y1 = _y0;
-                _y0 = tmpY;
+                _y0 = Math.Max(tmpY, _minY);
 
                 ps = Position.OnPointTopRight;
             }
@@ -395,7 +395,7 @@ namespace WM7x00Data
             {
                 var tmpX = _x0 + dx;
                 _x0 = _x1;
-                _x1 = tmpX;
+                _x1 = Math.Min(tmpX, _maxX);
 
                 ps = Position.OnPointBottomRight;
             }
@@ -403,7 +403,7 @@ namespace WM7x00Data
             {
                 var tmpY = _y1 + dy;
                 _y1 = _y0;
-                _y0 = tmpY;
+                _y0 = Math.Max(tmpY, _minY);
 
                 ps = Position.OnPointTopLeft;
             }
@@ -441,10 +441,10 @@ namespace WM7x00Data
             {
                 var tmpX = _x1 + dx;
                 _x1 = _x0;
-                _x0 = tmpX;
+                _x0 = Math.Max(tmpX, _minX);
                 var tmpY = _y1 + dy;
                 _y1 = _y0;
-                _y0 = tmpY;
+                _y0 = Math.Max(tmpY, _minY);
 
                 ps = Position.OnPointTopLeft;
             }
@@ -452,7 +452,7 @@ namespace WM7x00Data
             {
                 var tmpX = _x1 + dx;
                 _x1 = _x0;
-                _x0 = tmpX;
+                _x0 = Math.Max(tmpX, _minX);
 
                 ps = Position.OnPointBottomLeft;
             }
@@ -460,7 +460,7 @@ namespace WM7x00Data
             {
                 var tmpY = _y1 + dy;
                 _y1 = _y0;
-                _y0 = tmpY;
+                _y0 = Math.Max(tmpY, _minY);
 
                 ps = Position.OnPointTopRight;
             }

@@ -271,7 +271,7 @@ namespace WM7x00Data
             void n(AreaInfo area)
             {
                 int z = GetZOnRange(area, x0, y0, x1, y1, shapes);
-                if (0 < z)
+                if (0 <= z)
                 {
                     maxZ = Math.Max(maxZ, z);
                 }

@@ -47,6 +47,14 @@ namespace Chart2D.Tests
             var grid = (Bitmap)Chart2DCreator.Create(RedBlue(), ChartType.Contour, 90, 90, values, Color.Lime);
             int limeRows = Enumerable.Range(0, grid.Height).Count(y => grid.GetPixel(20, y).ToArgb() == Color.Lime.ToArgb());
             Assert.True(limeRows >= 2, "grid lines between the contour cells");
+
+            // An axis needs two samples; more samples than pixels still fill the width asked for.
+            Assert.Throws<ArgumentOutOfRangeException>(() => Chart2DCreator.CreateContour(RedBlue(), 90, 90, new double?[1, 3]));
+            var many = new double?[200, 3];
+            for (int x = 0; x < 200; x++) for (int y = 0; y < 3; y++) many[x, y] = 100;
+            var dense = (Bitmap)Chart2DCreator.CreateContour(RedBlue(), 90, 90, many);
+            Assert.InRange(dense.Width, 46, 91);
+            Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), dense.GetPixel(20, 20).ToArgb());
         }
 
         [Fact]

@@ -123,6 +123,12 @@ namespace CustomControls.Tests
                 box.CoordinateVisible = true;
                 box.DrawToBitmap(bmp, new Rectangle(0, 0, 400, 200));
                 Assert.NotEqual(none, bmp.GetPixel(380, 190));
+
+                // Zoomed in so far that the area encloses the whole box, its half-blue fill still covers it.
+                box.ZoomRatio = 8.0;
+                box.DrawToBitmap(bmp, new Rectangle(0, 0, 400, 200));
+                Color fill = bmp.GetPixel(100, 80);
+                Assert.True(fill.B > fill.R + 100, fill.ToString());
             }
             Assert.Equal("12.3mm", DrawingUnit.Format(UnitType.mm, 12345));
             Assert.Equal("12px", DrawingUnit.Format(UnitType.px, 12));

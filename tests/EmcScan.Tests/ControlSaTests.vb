@@ -111,6 +111,13 @@ Public Class ControlSaTests
         Assert.True(nextDbm < dbm)
         sa.ReadLevel(200000000.0, dbm)
         Assert.True(dbm < -60 - 0.8 AndAlso dbm > -80 - 0.8)
+        ' A reply shorter than the trace points, as after a sweep timeout, gives "Error" and no trace.
+        sa.ExecCommand("WRI :SWE:POIN 101")
+        sa.Sweep()
+        sa.GetTrace(text)
+        Assert.Equal("Error", text)
+        sa.GetTrace(trace)
+        Assert.Empty(trace)
 
         sa.TrigFree()
         sa.GotoLOcal()
@@ -142,6 +149,10 @@ Public Class ControlSaTests
         sa.Setup()
         Assert.Equal("FREE", sa.SaCond.TrigMode)
         Assert.Equal("NEG", sa.SaCond.TrigSlope)
+        ' A command that fails on the way out still closes the session.
+        sa.SaDef.SWPCONT = "RED"
+        Assert.ThrowsAny(Of Exception)(Sub() sa.Close())
+        Assert.False(sa.IsOpen)
     End Sub
 
     <Fact>
@@ -190,8 +201,12 @@ Public Class ControlSaTests
         Assert.Equal(4000, sa.TimeOut)
         sa.ExecCommand("TIM 100")
         Assert.Equal(3000, sa.TimeOut)
-        ' After an abort every command is skipped until the next sweep.
+        ' The abort command itself reaches the instrument (here one that leaves a reply); after it
+        ' every command is skipped until the next sweep.
+        sa.SaDef.TRIGABORT = "WRI *IDN?"
         sa.AbortSA()
+        sa.Read(s)
+        Assert.Equal("SIM,SIMSA,0,1.0", s)
         sa.ExecCommand("WRI *OPC?")
         Assert.ThrowsAny(Of Exception)(Sub() sa.Read(s))
     End Sub

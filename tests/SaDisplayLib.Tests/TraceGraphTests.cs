@@ -207,7 +207,7 @@ namespace SaDisplayLib.Tests
         [Fact]
         public void ZeroSpanRunsOverTime()
         {
-            var param = new TestCommonSaParam { StartHz = 250000000, StopHz = 250000000, SWT = 100, SweepPoints = 101 };
+            var param = new TestCommonSaParam { StartHz = 250000000, StopHz = 250000000, SWT = 100, SweepPoints = 201 };
             TraceGraph graph = Display(param, 1);
             graph.Parent.Size = new Size(800, 500);
             Assert.False(graph.BuiltContextMenu.Start.Visible);
@@ -215,8 +215,11 @@ namespace SaDisplayLib.Tests
             Drag(graph, At(graph, 0.5, 0.1), At(graph, 0.75, 0.5), 350);
             Assert.InRange(changes[0].StartHz, 49L, 50L);
             Assert.InRange(changes[0].StopHz, 74L, 75L);
+            // Panning by a fifth of the 25 ms view moves 5 ms, ten points of half a millisecond.
+            Drag(graph, At(graph, 0.5, 0.5), At(graph, 0.3, 0.5), 0);
+            Assert.InRange(changes[1].StartSweepPoint - changes[0].StartSweepPoint, 8, 12);
             Mouse(graph, "dragControl_DoubleClick", 0, 0);
-            Assert.Equal(new[] { 0L, 100L }, new[] { changes[1].StartHz, changes[1].StopHz });
+            Assert.Equal(new[] { 0L, 100L }, new[] { changes[2].StartHz, changes[2].StopHz });
         }
 
         [Fact]

@@ -125,7 +125,7 @@ namespace WM7x00Data.Tests
             Assert.Equal(500, s.GetMaxZOnRange(0, 0, 1500, 1500, 0));
             Assert.Equal(0, s.GetMaxZOnRange(2500, 2500, 3000, 3000, 0));
             Assert.Equal(200, s.GetMaxZOnRange(2100, 2100, 2200, 2200, Shape.FromRadius(300, 200)));
-            Assert.Equal(-1, s.GetMaxZOnRange(2500, 2500, 3000, 3000, Shape.FromRadius(300, 200)));
+            Assert.Equal(0, s.GetMaxZOnRange(2500, 2500, 3000, 3000, Shape.FromRadius(300, 200)));
 
             Assert.Equal(2, s.GetAreaCount());
             Assert.Same(s.ExcludeArea[0], s.GetArea(1));
@@ -184,6 +184,14 @@ namespace WM7x00Data.Tests
                 ps = c.Item1;
                 area.Edit(c.Item1, c.Item2, c.Item3, ref ps);
                 Assert.Equal((c.Item4, Rectangle.FromLTRB(area.X0, area.Y0, area.X1, area.Y1)), (ps, area.XYRectangle));
+            }
+            // A corner dragged over the opposite sides and on out of the region stops at the region.
+            foreach (var c in new[] { (Position.OnPointBottomLeft, 2000, -2000, new Rectangle(300, 0, 700, 100)), (Position.OnPointBottomRight, -2000, -2000, new Rectangle(0, 0, 100, 100)) })
+            {
+                area.SetX0Y0X1Y1(100, 100, 300, 300);
+                ps = c.Item1;
+                area.Edit(c.Item1, c.Item2, c.Item3, ref ps);
+                Assert.Equal(c.Item4, area.XYRectangle);
             }
         }
 
