@@ -181,8 +181,7 @@ namespace CustomControls
             // The coarser of the two axis scales is used, so one pixel length maps to at least as
             // many user units on either axis.
             double max = Math.Max(userWperPixel, userHperPixel);
-            double i = max * pixel;
-            return (int)i;
+            return (int)(max * pixel);
         }
 
         #region event handlers
@@ -218,9 +217,9 @@ namespace CustomControls
             // Panning applies only on an axis where the virtual image is larger than the client.
             // Otherwise that axis snaps back to centred.
             if (clientW < virtualWholePixelW)
-                ratioX = b(offsetRatioX + (double)dx / (clientW - virtualWholePixelW));
+                ratioX = ClampRatio(offsetRatioX + (double)dx / (clientW - virtualWholePixelW));
             if (clientH < virtualWholePixelH)
-                ratioY = b(offsetRatioY + (double)dy / (clientH - virtualWholePixelH));
+                ratioY = ClampRatio(offsetRatioY + (double)dy / (clientH - virtualWholePixelH));
 
             offsetRatioX = ratioX;
             offsetRatioY = ratioY;
@@ -406,9 +405,8 @@ namespace CustomControls
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                string s = ex.Message;
             }
             PaintZoomRatio(e.Graphics);
             PaintCoordinate(e.Graphics);
@@ -509,12 +507,12 @@ namespace CustomControls
                 // Fitting is capped at a zoom of 5.0, or 500%.
                 this.ZoomRatio = 5.0 < newUserRatio ? 5.0 : newUserRatio;
                 // 指定された矩形の中心座標を取得
-                int fibX = x + w / 2;
-                int fibY = y + h / 2;
-                int fibxCenter = this.userX + (this.userW / 2); // ベースイメージの中央座標
-                int fibyCenter = this.userY + (this.userH / 2); // ベースイメージの中央座標
-                int dx = fibxCenter - fibX;
-                int dy = fibyCenter - fibY;
+                int areaCenterX = x + w / 2;
+                int areaCenterY = y + h / 2;
+                int baseCenterX = this.userX + (this.userW / 2); // ベースイメージの中央座標
+                int baseCenterY = this.userY + (this.userH / 2); // ベースイメージの中央座標
+                int dx = baseCenterX - areaCenterX;
+                int dy = baseCenterY - areaCenterY;
                 if (this.InvertYCoord)
                 {
                     dy = -dy;
@@ -530,15 +528,14 @@ namespace CustomControls
 
                 return this.userRatio;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                string s = ex.Message;
                 // double.MinValue signals failure to the caller in place of an exception.
                 return double.MinValue;
             }
         }
 
-        internal static double b(double r)
+        internal static double ClampRatio(double r)
         {
             if (r < 0.0) return 0.0;
             else if (1.0 < r) return 1.0;
