@@ -385,7 +385,7 @@ namespace Chart2D
 
                     // グラデーション矩形を作成
                     GraphicsPath gp = new GraphicsPath();
-                    gp.AddRectangle(new Rectangle(x, y, rectw + 0, recth + 0));
+                    gp.AddRectangle(new Rectangle(x, y, rectw, recth));
                     PathGradientBrush pgb = new PathGradientBrush(gp);
                     // The base image stores only a normalised level in the blue channel; colours
                     // are swapped in by GetExchangeColorMaps.
@@ -717,26 +717,21 @@ namespace Chart2D
                     {
                         // Lines spaced over Height - 1 so the last one stays inside the image.
                         // E.g. height 101 with yn 4 puts lines at 0, 25, 50, 75, 100.
-                        int y0 = (int)((double)(iy * (image.Height - 1)) / yn);
-                        int y1 = y0;
+                        int y = (int)((double)(iy * (image.Height - 1)) / yn);
 
-                        g.DrawLine(p, x0, y0, x1, y1);
+                        g.DrawLine(p, x0, y, x1, y);
                     }
 
                     // x軸方向の格子を描く
-                    int y2 = 0;
-                    int y3 = image.Height - 1;
+                    int y0 = 0;
+                    int y1 = image.Height - 1;
 
                     for (int ix = 0; ix <= xn; ix++)
                     {
-                        int x2 = (int)((double)(ix * (image.Width - 1)) / xn);
-                        int x3 = x2;
+                        int x = (int)((double)(ix * (image.Width - 1)) / xn);
 
-                        g.DrawLine(p, x2, y2, x3, y3);
+                        g.DrawLine(p, x, y0, x, y1);
                     }
-
-                    // The using block disposes of g as well; this explicit call comes first.
-                    g.Dispose();
                 }
             }
         }

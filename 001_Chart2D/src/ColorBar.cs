@@ -279,9 +279,9 @@ namespace Chart2D
                     // alpha.
                     _correctedColorArray[i] = Color.FromArgb(
                             Alpha,
-                            (int)(from.R + ((int)to.R - (int)from.R) * t),
-                            (int)(from.G + ((int)to.G - (int)from.G) * t),
-                            (int)(from.B + ((int)to.B - (int)from.B) * t));
+                            (int)(from.R + (to.R - from.R) * t),
+                            (int)(from.G + (to.G - from.G) * t),
+                            (int)(from.B + (to.B - from.B) * t));
                 }
             }
         }

@@ -146,7 +146,7 @@ namespace Chart2D
             float barMarginTop = fontHeight / 2;
             // Labels span the bar, which is inset by half a font line at top and bottom. Example:
             // (100 - 15) / 3 gives a step of about 28.33.
-            float step = (float)(height - fontHeight) / (float)tick;
+            float step = (float)(height - fontHeight) / tick;
             decimal min = this.min.Value;
             decimal max = this.max.Value;
             decimal d = tick == 0 ? 0 : (max - min) / tick;

@@ -168,9 +168,8 @@ namespace Chart2D
 		[System.Security.Permissions.UIPermission(System.Security.Permissions.SecurityAction.Demand, Window=System.Security.Permissions.UIPermissionWindow.AllWindows)]
 		protected override bool ProcessDialogKey( Keys keyData )
 		{
-			// The low 16 bits hold the key code, so Shift+Enter still commits while Ctrl+Enter or
-			// Alt+Enter go to the base handler.
-			if ( (int) Keys.Enter == ( (int) keyData & 0xFFFF ) && ( keyData & (Keys.Control|Keys.Alt) ) == 0 )
+			// Shift+Enter still commits while Ctrl+Enter or Alt+Enter go to the base handler.
+			if ( Keys.Enter == ( keyData & Keys.KeyCode ) && ( keyData & (Keys.Control|Keys.Alt) ) == 0 )
 			{
 				// [Enter] で値を更新
 				this.Value = this.Value;
