@@ -107,10 +107,10 @@ namespace WM7x00Data
         {
             switch (direction)
             {
-                case 0:
-                case 45:
-                case 90:
-                case 135: return true;
+                case Direction000:
+                case Direction045:
+                case Direction090:
+                case Direction135: return true;
                 default: return false;
             }
         }

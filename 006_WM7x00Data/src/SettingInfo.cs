@@ -77,7 +77,6 @@ namespace WM7x00Data
         /// </summary>
         public void ClearMeasureArea()
         {
-            MeasureArea = null;
             MeasureArea = new AreaInfo();
         }
         #endregion
@@ -233,17 +232,17 @@ namespace WM7x00Data
         public int GetMaxZOnRange(int x0, int y0, int x1, int y1, int tolerance)
         {
             int z = -1;
-            m(MeasureArea);
+            IncludeArea(MeasureArea);
             if (0 < ExcludeArea?.Count)
             {
                 for (int i = ExcludeArea.Count - 1; 0 <= i; i--)
                 {
-                    m(ExcludeArea[i]);
+                    IncludeArea(ExcludeArea[i]);
                 }
             }
             return z;
 
-            void m(AreaInfo area)
+            void IncludeArea(AreaInfo area)
             {
                 if (area?.IsOverlapXY(x0, y0, x1, y1, tolerance) ?? false)
                 {
@@ -256,19 +255,19 @@ namespace WM7x00Data
         {
             int maxZ = -1;
             // メインエリア
-            n(MeasureArea);
+            IncludeArea(MeasureArea);
 
             // 除外エリア
             if (0 < ExcludeArea?.Count)
             {
                 foreach (ExcludeAreaInfo area in ExcludeArea)
                 {
-                    n(area);
+                    IncludeArea(area);
                 }
             }
             return maxZ;
 
-            void n(AreaInfo area)
+            void IncludeArea(AreaInfo area)
             {
                 int z = GetZOnRange(area, x0, y0, x1, y1, shapes);
                 if (0 <= z)

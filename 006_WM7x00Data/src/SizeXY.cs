@@ -235,19 +235,15 @@ namespace WM7x00Data
 
             var isBeforeBig = src0small < trg1big;
             var isAfterSmall = trg0small < src1big;
-            var ret = isBeforeBig && isAfterSmall;
-            return ret;
+            return isBeforeBig && isAfterSmall;
         }
 
         /// <summary>
         /// 二次元目の重なりの検出
         /// </summary>
-        protected bool IsOverlap2D(int src00, int src10, int src01, int src11, int trg00, int trg10, int trg01, int trg11, int tol)
+        protected bool IsOverlap2D(int srcX0, int srcY0, int srcX1, int srcY1, int trgX0, int trgY0, int trgX1, int trgY1, int tol)
         {
-            var xr00 = IsOverlap1D(src00, src01, trg00, trg01, tol);
-            var yr01 = IsOverlap1D(src10, src11, trg10, trg11, tol);
-            var ret = xr00 && yr01;
-            return ret;
+            return IsOverlap1D(srcX0, srcX1, trgX0, trgX1, tol) && IsOverlap1D(srcY0, srcY1, trgY0, trgY1, tol);
         }
 
         /// <summary>

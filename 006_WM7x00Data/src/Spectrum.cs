@@ -137,12 +137,12 @@ namespace WM7x00Data
                 throw new InvalidOperationException(nameof(Values));
             }
 
-            var intMaxIndex = Length - 1;
+            var lastIndex = Length - 1;
 
             // Ratios scale the last index and truncate toward zero; with 11 values, 0.25 to 0.75
             // gives indexes 2 to 7.
-            var startIndex = (int)(startRatio * intMaxIndex);
-            var endIndex = (int)(endRatio * intMaxIndex);
+            var startIndex = (int)(startRatio * lastIndex);
+            var endIndex = (int)(endRatio * lastIndex);
 
             Peak(startIndex, endIndex, out peakIndex, out peakLevel);
         }
