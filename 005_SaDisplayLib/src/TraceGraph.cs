@@ -311,9 +311,9 @@ namespace SaDisplayLib
                         // Zone mode: remember how far each zone end lies from the grabbed sweep
                         // point, so a drag keeps the zone width. E.g. 101 points, width 501, X 250
                         // gives index 50; zone 40..60 gives offsets -10 and 10.
-                        int swtIndex = e.X * (Param.SweepPoints - 1) / (rect.Width - 1);
-                        zoneMoveInfo.offsetStartIndex = startIndex - swtIndex;
-                        zoneMoveInfo.offsetStopIndex = stopIndex - swtIndex;
+                        int pointIndex = e.X * (Param.SweepPoints - 1) / (rect.Width - 1);
+                        zoneMoveInfo.offsetStartIndex = startIndex - pointIndex;
+                        zoneMoveInfo.offsetStopIndex = stopIndex - pointIndex;
                     }
                 }
                 // Only one timer task at a time; a press while one is still waiting starts none.
@@ -324,7 +324,6 @@ namespace SaDisplayLib
                 else if (task.IsCompleted)
                 {
                     task.Dispose();
-                    task = null;
                     task = Task.Factory.StartNew(() => TaskMethod());
                 }
             }
@@ -439,8 +438,8 @@ namespace SaDisplayLib
         private void Moving(MouseEventArgs e)
         {
             if (Param == null) return;
-            bool updateFlg = false;  // 再描画が必要な変更があったかどうかのフラグ
-            bool updateFlg2 = true;  // 再描画が必要な変更があったかどうかのフラグ2
+            bool refChanged = false;  // Refが変わったかどうかのフラグ
+            bool axisChanged = true;  // 表示範囲が変わったかどうかのフラグ
             Point startPoint = dragStartPoint;
             Point currentPoint = e.Location;
 
@@ -452,7 +451,7 @@ namespace SaDisplayLib
             {
                 _Ref -= dY;
                 dragStartPoint.Y = currentPoint.Y;
-                updateFlg = true;
+                refChanged = true;
             }
 
             // 現在位置に対するスイープポイントからスイープタイムに換算
@@ -490,7 +489,7 @@ namespace SaDisplayLib
                     }
                 }
                 if (dI == 0)
-                    updateFlg2 = false;  // 端点で切り捨てた結果、移動なしと判定されたら再描画不要
+                    axisChanged = false;  // 端点で切り捨てた結果、移動なしと判定されたら再描画不要
                 else
                 {
                     startIndex -= dI;
@@ -516,17 +515,17 @@ namespace SaDisplayLib
                     stopIndex = startIndex + zoneMoveInfo.offsetStopIndex - zoneMoveInfo.offsetStartIndex;
                 }
                 else
-                    updateFlg2 = false;
+                    axisChanged = false;
             }
             // The start X only advances when the indices moved, so small drags add up until they
             // reach a whole sweep point.
-            if (updateFlg2)
+            if (axisChanged)
             {
                 this.startHz = toValue(startIndex);
                 this.stopHz = toValue(stopIndex);
                 dragStartPoint.X = currentPoint.X;
             }
-            if (updateFlg || updateFlg2)
+            if (refChanged || axisChanged)
             {
                 Refresh();
             }
@@ -665,14 +664,13 @@ namespace SaDisplayLib
                 Brush gray = new SolidBrush(Color.FromArgb(128, ForeColor));
                 int xWidth = s.Width - 1;
                 int xHeight = s.Height - 1;
-                // markerX and startX hold the pixel X of startIndex and stopIndex.
                 Func<float, float> toX = (x) => (float)xWidth * x / (Param.SweepPoints - 1);
-                float markerX = toX(startIndex);
-                float startX = toX(stopIndex);
+                float startX = toX(startIndex);
+                float stopX = toX(stopIndex);
 
                 // Half-transparent ForeColor grays out everything outside the zone.
-                g.FillRectangle(gray, 0, 0, markerX - 0, xHeight);
-                g.FillRectangle(gray, startX, 0, xWidth - startX, xHeight);
+                g.FillRectangle(gray, 0, 0, startX, xHeight);
+                g.FillRectangle(gray, stopX, 0, xWidth - stopX, xHeight);
 
                 Func<long, string> toText;
                 if (Param.StartHz == Param.StopHz)
@@ -688,13 +686,13 @@ namespace SaDisplayLib
 
                 // The start label sits left of its edge when it fits, else right of it; the stop
                 // label sits right of its edge when it fits, else left of it.
-                float drawX = markerX - size.Width < 0 ? markerX : markerX - size.Width;
-                float drawX2 = (startX + size2.Width) < s.Width ? startX : startX - size2.Width;
+                float drawX = startX - size.Width < 0 ? startX : startX - size.Width;
+                float drawX2 = (stopX + size2.Width) < s.Width ? stopX : stopX - size2.Width;
                 // If the labels would overlap, the stop label is raised by one text height.
                 float drawY = drawX2 < drawX + size.Width ? xHeight - size2.Height * 2 : xHeight - size2.Height;
 
                 g.DrawString(text, bfont, b, drawX, xHeight - size.Height);
-                g.DrawString(text2, bfont, b, (drawX2), drawY);
+                g.DrawString(text2, bfont, b, drawX2, drawY);
                 b.Dispose();
                 gray.Dispose();
                 bfont.Dispose();
@@ -726,7 +724,7 @@ namespace SaDisplayLib
         }
         #endregion
         #region メニュー関連
-        private void menu_Clicked(object sendet, ToolStripItemClickedEventArgs e)
+        private void menu_Clicked(object sender, ToolStripItemClickedEventArgs e)
         {
 
             if (e.ClickedItem == BuiltContextMenu.Ref)

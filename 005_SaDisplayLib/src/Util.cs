@@ -10,7 +10,7 @@ namespace SaDisplayLib
     {
         internal static class Freq
         {
-            private static readonly decimal Kiro = 1000, Mega = 1000 * 1000, Giga = 1000 * 1000 * 1000;
+            private static readonly decimal Kilo = 1000, Mega = 1000 * 1000, Giga = 1000 * 1000 * 1000;
             private const string FormatHz = "{0} Hz";
             private const string FormatkHz = "{0} kHz";
             private const string FormatMHz = "{0} MHz";
@@ -28,9 +28,9 @@ namespace SaDisplayLib
                 {
                     text = string.Format(FormatMHz, value / Mega);
                 }
-                else if (Kiro <= value)
+                else if (Kilo <= value)
                 {
-                    text = string.Format(FormatkHz, value / Kiro);
+                    text = string.Format(FormatkHz, value / Kilo);
                 }
                 else
                 {
@@ -65,8 +65,7 @@ namespace SaDisplayLib
             private const string FormatPts = "{0} pts";
             internal static string GetText(int value)
             {
-                string text = string.Format(FormatPts, value);
-                return text;
+                return string.Format(FormatPts, value);
             }
         }
 
@@ -75,8 +74,7 @@ namespace SaDisplayLib
             private const string FormatAtt = "{0} dB";
             internal static string GetText(int value)
             {
-                string text = string.Format( FormatAtt, value);
-                return text;
+                return string.Format(FormatAtt, value);
             }
         }
 
@@ -84,23 +82,20 @@ namespace SaDisplayLib
         {
             // LevelUnitType と対になっている。片方を編集するときはもう片方も合わせる。
             private const string space = " ";
-            internal static string GetText(int value1, LevelUnitType value2)
+            internal static string GetText(int level, LevelUnitType unit)
             {
                 // The unit's offset is added, so -30 with dBuV gives 77 dBuV; the enum member name
                 // is the unit text.
-                string text = (value1 + (int)value2).ToString() + space + value2.ToString();
-                return text;
+                return (level + (int)unit).ToString() + space + unit.ToString();
             }
-            internal static string GetText(double value1, LevelUnitType value2)
+            internal static string GetText(double level, LevelUnitType unit)
             {
                 // Double keeps two decimals; the decimal overload keeps at most one.
-                string text = (value1 + (int)value2).ToString("0.00") + space + value2.ToString();
-                return text;
+                return (level + (int)unit).ToString("0.00") + space + unit.ToString();
             }
-            internal static string GetText(decimal value1, LevelUnitType value2)
+            internal static string GetText(decimal level, LevelUnitType unit)
             {
-                string text = (value1 + (int)value2).ToString("0.#") + space + value2.ToString();
-                return text;
+                return (level + (int)unit).ToString("0.#") + space + unit.ToString();
             }
         }
     }
