@@ -59,11 +59,9 @@ namespace EmcScan3DViewer
             // TryParse ignores failure and leaves result at 0, so a null, empty or unparsable
             // string yields 0 rather than an exception; parsing uses the current culture.
             Double.TryParse(value, out result);
-            double retVal = result * prefixValue;
             // The cast truncates toward zero, e.g. "1.9" with prefix 1.0 gives 1, and "-0.5" gives
             // 0.
-            int ret = (int)retVal;
-            return ret;
+            return (int)(result * prefixValue);
         }
 
         protected long ParseLongValue(string value, double prefixValue)
