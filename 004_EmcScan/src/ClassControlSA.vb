@@ -37,7 +37,7 @@ Public Class ClassControlSA
     ''' Set by SetParams when the definition lists trigger modes. Sweep_ then answers error
     ''' &amp;H80040115 by forcing a trigger.
     ''' </summary>
-    Private isTriggMode As Boolean = False
+    Private isTrigMode As Boolean = False
     ''' <summary>
     ''' True unless a trigger mode other than the first is selected. While true, Setup adds the
     ''' trigger timeout to the estimate.
@@ -192,13 +192,13 @@ Public Class ClassControlSA
         End Set
     End Property
 
-    Private _sweepTs As Double
+    Private _sweepTms As Double
     Public Property SweepTms() As Double
         Get
-            Return _sweepTs
+            Return _sweepTms
         End Get
         Private Set(ByVal Value As Double)
-            _sweepTs = Value
+            _sweepTms = Value
         End Set
     End Property
 
@@ -419,8 +419,8 @@ Public Class ClassControlSA
             Exit Sub
         End If
         '
-        Dim btcmd As String = Left(Cmd, 3)
-        Dim ngcmd As String = Mid(Cmd, 5).Trim
+        Dim opCode As String = Left(Cmd, 3)
+        Dim argument As String = Mid(Cmd, 5).Trim
         ' Commands are logged before the abort check. While the abort flag is set they are then
         ' skipped without error, and only Sweep clears the flag again.
         log.Write("ExecCommand - " & Cmd, Logging.Level.WithAllMsg)
@@ -428,25 +428,25 @@ Public Class ClassControlSA
         If AbortSA_ Then Exit Sub 'Abort by User Operation
 
         Try
-            Select Case btcmd
+            Select Case opCode
                 Case "WRI"  'Write
-                    Write(ngcmd)
+                    Write(argument)
                 Case "WR2"  'Write(R3132 standard Mode)
-                    Write(ngcmd + Parm)
+                    Write(argument + Parm)
                     '
                 Case "RED"  'Read 
                     Read(readString)
                     log.Write("Read - " & readString, Logging.Level.WithAllMsg)
                     '
                 Case "QUE"  'Query
-                    Write(ngcmd)
+                    Write(argument)
                     Read(readString)
                     log.Write("Read - " & readString, Logging.Level.WithAllMsg)
                 Case "QU2"  'Query w/Cmd SyncTimeOut
-                    WaitQu2(ngcmd)
+                    WaitQu2(argument)
                     '
                 Case "WAI"  'Wait
-                    If ngcmd = "NOW" Then
+                    If argument = "NOW" Then
                         If nowSwtms > 0 Then
                             Debug.Print("Wait(Now)=" & nowSwtms.ToString & "ms")
                             ' Waits 3 s less than the estimate, so nowSwtms 10000 waits 7000 ms.
@@ -460,8 +460,8 @@ Public Class ClassControlSA
                             Wait(DefaultTimeoutSec * 1000 - 1000)
                         End If
                     Else
-                        Debug.Print("Wait(val)=" & ngcmd & "ms")
-                        Wait(CInt(ngcmd))
+                        Debug.Print("Wait(val)=" & argument & "ms")
+                        Wait(CInt(argument))
                     End If
                     '
                 Case "OPC"  'OPC
@@ -469,7 +469,7 @@ Public Class ClassControlSA
                     ExecCommand(saDefine.OPC.Split(","))
 
                 Case "TIM" ' Time
-                    If ngcmd = "NOW" Then
+                    If argument = "NOW" Then
                         If nowSwtms > 0 Then
                             ' The timeout is the estimate plus 1 s, or 60 s when there is no
                             ' estimate.
@@ -477,10 +477,10 @@ Public Class ClassControlSA
                         Else
                             TimeOut = 60 * 1000
                         End If
-                    ElseIf ngcmd = "DEF" Then
+                    ElseIf argument = "DEF" Then
                         TimeOut = DefaultTimeoutSec * 1000
                     Else
-                        TimeOut = CInt(ngcmd)
+                        TimeOut = CInt(argument)
                     End If
                     Debug.Print("TimeOut=" & TimeOut.ToString)
                 Case "NOP" ' No operations
@@ -488,7 +488,7 @@ Public Class ClassControlSA
                     WaitStb()
                 ' An unknown CAL argument does nothing.
                 Case "CAL"
-                    Select Case ngcmd
+                    Select Case argument
                         Case "NOR"
                             CalcTraceData()
                         Case "ADV"
@@ -580,7 +580,7 @@ Public Class ClassControlSA
             ' where needed.
             ExecCommand("TIM " & (DefaultTimeoutSec * 1000).ToString)
             '
-            Dim tmp2() As Double = (CorrectData)
+            Dim tmp2() As Double = CorrectData
             ' Fits the correction array to TPoints so the CAL converters can index it per point.
             ' Missing entries become 0 and extra ones are cut. The setter accepts the array
             ' because its length now equals TPoints.
@@ -726,7 +726,7 @@ Public Class ClassControlSA
             Clear()
             ' With trigger mode on and error number &H80040115, the sweep is finished by forcing a
             ' trigger. Any other error is rethrown after the device clear.
-            If isTriggMode AndAlso Err.Number = &H80040115 Then 'If Trig wait mode and timeout Err
+            If isTrigMode AndAlso Err.Number = &H80040115 Then 'If Trig wait mode and timeout Err
                 Sweep_Trig()
             Else
                 Throw
@@ -865,10 +865,10 @@ Public Class ClassControlSA
             Case 0, 1 'Live, Average
                 ExecCommand(saDefine.TRMODE(saParameter.TraceMode))
             Case 2, 3 'Fast Average, Max Hold
-                Dim foward As String = saDefine.TRMODE(saParameter.TraceMode)
+                Dim trModeCmd As String = saDefine.TRMODE(saParameter.TraceMode)
                 ' "@@" in the trace-mode command is replaced by SweepCount.
-                foward = foward.Replace("@@", saParameter.SweepCount)
-                ExecCommand(foward)
+                trModeCmd = trModeCmd.Replace("@@", saParameter.SweepCount)
+                ExecCommand(trModeCmd)
         End Select
         ExecCommand(saDefine.DETSET(saParameter.Detector))
         ' Only "501" selects TPS; any other value, including empty, selects TPL. AskParams maps a
@@ -969,7 +969,7 @@ Public Class ClassControlSA
                 trlen = CInt(saParameter.TracePoint)
                 tri = trlen - 1
                 '
-                Dim RbwO_2 As Integer = tri \ 2 'Pic Pos
+                Dim peakPos As Integer = tri \ 2 'Pic Pos
                 Dim levelVal As Double
                 '
                 ReDim Trace(tri)
@@ -979,15 +979,15 @@ Public Class ClassControlSA
                 For i As Integer = 0 To tri
                     ' The peak starts at the middle and is moved once, at the third point, by up
                     ' to 10% of the length. With 1001 points it lands between 500 and 600.
-                    If i = 2 Then RbwO_2 += CInt(tri * 0.1 * rgen.NextDouble)
-                    If i = RbwO_2 Then
+                    If i = 2 Then peakPos += CInt(tri * 0.1 * rgen.NextDouble)
+                    If i = peakPos Then
                         Trace(i) = Math.Round(levelVal, 2)
-                    ElseIf i = RbwO_2 - 1 Then
+                    ElseIf i = peakPos - 1 Then
                         ' The peak level is drawn on the point before the peak, so it is ready
                         ' when the peak and the point after it are written.
                         levelVal = RefLvl - 20 - (rgen.NextDouble * 50)
                         Trace(i) = Math.Round((levelVal + LogLvl) / 2, 2)
-                    ElseIf i = RbwO_2 + 1 Then
+                    ElseIf i = peakPos + 1 Then
                         Trace(i) = Math.Round((levelVal + LogLvl) / 2, 2)
                     Else
                         Trace(i) = Math.Round(LogLvl - rgen.NextDouble * 10, 2)
@@ -1042,8 +1042,7 @@ Public Class ClassControlSA
         Dim rLen As Integer = StrAry.Length - 1
         Dim outV As Double = -100
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             Try
                 ' A point that fails to convert, or lies past the correction array, is logged. It
                 ' then takes the previous point's value, or -100 for the first point.
@@ -1076,8 +1075,7 @@ Public Class ClassControlSA
         Dim rLen As Integer = StrAry.Length - 1
         Dim outV As Double = -100
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             Try
                 ' The level is reference + (raw - 14592) / 128 - correction. With reference 0, raw
                 ' 14720 gives 1.0 and raw 14592 gives the reference itself.
@@ -1108,8 +1106,7 @@ Public Class ClassControlSA
         Dim lst As New List(Of String)
         Dim outV As Double = -100
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             Try
                 ' Bytes 0x39 and 0x80 give 57 × 256 + 128 = 14720, which is 1 dB over the
                 ' reference.
@@ -1140,8 +1137,7 @@ Public Class ClassControlSA
         Dim lst As New List(Of String)
         Dim outV As Double = -100
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             Try
                 Dim dB As Integer = rdAry((idx * 2) + 0) * 256 + rdAry((idx * 2) + 1)
                 ' Same byte layout as ADV-AT with its own scale: raw 3428 gives (3428 - 3392) / 36
@@ -1174,8 +1170,7 @@ Public Class ClassControlSA
         Dim lst As New List(Of String)
         Dim outV As Double = -100
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             Try
                 Dim dB As Integer = rdAry(idx)
                 ' Raw 405 gives (405 - 400) / 5 = 1 dB over the reference.
@@ -1206,8 +1201,7 @@ Public Class ClassControlSA
         Dim lst As New List(Of String)
         Dim outV As Double = -100
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             Try
                 Dim dB As Integer = rdAry(idx)
                 outV = CDbl(saParameter.ReferenceLevelDbm) + ((dB - 14592) / (2 ^ 7)) - CorrectData(idx)
@@ -1233,8 +1227,7 @@ Public Class ClassControlSA
         Dim rLen As Integer = StrAry.Length - 1
         Dim outV As Double = -100
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             Try
                 ' Values arrive in hundredths: "-4525" gives -45.25 before correction.
                 outV = CDbl(StrAry(idx)) / 100 - CorrectData(idx) 'Correct dbm
@@ -1271,8 +1264,7 @@ Public Class ClassControlSA
         '
         Dim lst As New List(Of String)
         ReDim traceData(rLen)
-        Dim dtLen As Integer = rLen
-        For idx As Integer = 0 To dtLen
+        For idx As Integer = 0 To rLen
             ' There is no per-point fallback here. A short reply or a short correction array
             ' throws out of the converter.
             traceData(idx) = rdAry(idx) - CorrectData(idx)
@@ -1426,11 +1418,11 @@ Public Class ClassControlSA
         End If
 
         'Trig Mode Get In Xml
-        isTriggMode = Not saDefine.TrigMode Is Nothing AndAlso 0 <> saDefine.TrigMode.Length
+        isTrigMode = Not saDefine.TrigMode Is Nothing AndAlso 0 <> saDefine.TrigMode.Length
         ' Reset on every setup. Only a trigger mode other than the first entry clears it below.
         isTrigFree = True
         ' Trigger Mode
-        If isTriggMode Then
+        If isTrigMode Then
             If Not IsNOP(saDefine.TRIGMODESET) Then
                 ' The trigger mode is found by substring, and an unknown mode gives index 0 (free
                 ' run). TRIGSLOPESET needs an entry for every index used.
@@ -1541,7 +1533,7 @@ Public Class ClassControlSA
                                 saParameter.TracePoint = TPoints.ToString
                             End If
                         Else
-                            Dim tmp As String = AskParam(saDefine.POINTSET, Function(i) sonomama(i))
+                            Dim tmp As String = AskParam(saDefine.POINTSET, Function(i) AsIs(i))
                             saParameter.TracePoint2 = tmp.Substring(1)
                             TPoints = CInt(saParameter.TracePoint2)
                         End If
@@ -1642,8 +1634,8 @@ Public Class ClassControlSA
             Else 'NOT LiveMode
                 ' Simulation copies the stored conditions instead of querying.
                 AttDb = CDbl(saParameter.AttDb)
-                RbwkHz = (CDbl(saParameter.Rbw))
-                VbwkHz = (CDbl(saParameter.Vbw))
+                RbwkHz = CDbl(saParameter.Rbw)
+                VbwkHz = CDbl(saParameter.Vbw)
                 SweepTms = CDbl(saParameter.SweepTimeS)
                 '
                 If saDefine.Points2 Is Nothing OrElse saDefine.Points2.Length = 0 Then
@@ -1697,7 +1689,7 @@ Public Class ClassControlSA
         Return response = "0" OrElse response = "OFF"
     End Function
 
-    Private Shared Function sonomama(response As String) As String
+    Private Shared Function AsIs(response As String) As String
         Return response
     End Function
 
@@ -1731,8 +1723,8 @@ Public Class ClassControlSA
         ' The last OPC step is the completion wait, so the timing covers the whole sweep plus
         ' command round trips.
         Dim opcDef() As String = saDefine.OPC.Split(",")
-        Dim opc As String = CType(opcDef(0).Trim, String)
-        If opcDef.Length > 1 Then opc = CType(opcDef(opcDef.Length - 1).Trim, String)
+        Dim opc As String = opcDef(0).Trim
+        If opcDef.Length > 1 Then opc = opcDef(opcDef.Length - 1).Trim
         '
         ExecCommand(saDefine.TRMODE(0))
         ' With a zero estimate, TIM NOW sets a 60 s timeout for the timed sweep. nowSwtms stays 0

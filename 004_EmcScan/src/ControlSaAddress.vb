@@ -161,10 +161,9 @@ Public Class ControlSaAddress
     End Sub
 
     Private Sub rbLan_CheckedChanged(sender As Object, e As EventArgs) Handles rbLan.CheckedChanged, rbGpib.CheckedChanged, rbUSB.CheckedChanged
-        Dim x As Boolean = True
         ' The first case whose Checked equals True wins. If none is checked, visibility is left
         ' unchanged.
-        Select Case x
+        Select Case True
             Case rbGpib.Checked
                 gpboxGPIB.Visible = True
                 gpboxLan.Visible = False

@@ -279,7 +279,6 @@ Public Class DriverBase
     Public Function ReadBinary() As Double()
         Dim rDataF() As Single = {}
         Dim rDataD() As Double = {}
-        Dim rDataL() As Long = {}
         If LiveMode Then
             Try
                 ' This reads a block of 4-byte floats and widens it to Double. Offline, an empty
