@@ -284,7 +284,7 @@ namespace WM7x00Data
         protected int GetZOnRange(AreaInfo area, int x0, int y0, int x1, int y1, params Shape[] shapes)
         {
             // 正対した場合、
-            bool is_hit(int tolerance, out int value)
+            bool IsHit(int tolerance, out int value)
             {
                 if (area?.IsOverlapXY(x0, y0, x1, y1, tolerance) ?? false)
                 {
@@ -297,7 +297,7 @@ namespace WM7x00Data
             }
 
             // 測定探索子正対
-            if (is_hit(0, out int z)) return z;
+            if (IsHit(0, out int z)) return z;
 
             // 形状があれば、各形状で判定する
             if (0 != shapes.Length)
@@ -306,7 +306,7 @@ namespace WM7x00Data
                 Array.Sort(shapes, (Shape s1, Shape s2) => s1.Height - s2.Height);
                 foreach (Shape shape in shapes)
                 {
-                    if (is_hit(shape.Radius, out z))
+                    if (IsHit(shape.Radius, out z))
                     {
                         return z - shape.Height;
                     }
